@@ -40,7 +40,7 @@ Module Main
         Next
 
         'pass args To variables
-        Dim RawInstallApp As String
+        Dim RawRestartArgs As String
         Dim RawRestartApp As String
         Dim RawFiles As String
         Dim RawFolders As String
@@ -51,7 +51,7 @@ Module Main
         ' -1 marks "no usable ID". If the first argument is absent or not numeric, nothing is
         ' moved or restarted and only a message is shown.
         RawRestartApp = ""
-        RawInstallApp = ""
+        RawRestartArgs = ""
         RawFiles = ""
         RawFolders = ""
 
@@ -66,7 +66,7 @@ Module Main
                 CStr(commandArgs.Item(1))
         End If
         If commandArgs.Count >= 3 Then
-            RawInstallApp =
+            RawRestartArgs =
                 CStr(commandArgs.Item(2))
         End If
         If commandArgs.Count >= 4 Then
@@ -107,7 +107,7 @@ Module Main
             ' Otherwise the sub ends without starting anything.
             If RawRestartApp <> "" Then
                 If My.Computer.FileSystem.FileExists(RawRestartApp) Then
-                    RestartUpdatedApplication(RawRestartApp, RawInstallApp)
+                    RestartUpdatedApplication(RawRestartApp, RawRestartArgs)
                 Else
                     MsgBox("Application path not found!" & vbCrLf & """" & RawRestartApp & """", MsgBoxStyle.Exclamation, "Error")
                     'File not found (files should be set up outside the updater)
