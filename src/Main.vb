@@ -62,20 +62,16 @@ Module Main
             End If
         End If
         If commandArgs.Count >= 2 Then
-            RawRestartApp =
-                CStr(commandArgs.Item(1))
+            RawRestartApp = commandArgs.Item(1)
         End If
         If commandArgs.Count >= 3 Then
-            RawRestartArgs =
-                CStr(commandArgs.Item(2))
+            RawRestartArgs = commandArgs.Item(2)
         End If
         If commandArgs.Count >= 4 Then
-            RawFiles =
-                CStr(commandArgs.Item(3))
+            RawFiles = commandArgs.Item(3)
         End If
         If commandArgs.Count >= 5 Then
-            RawFolders =
-                CStr(commandArgs.Item(4))
+            RawFolders = commandArgs.Item(4)
         End If
 
 
