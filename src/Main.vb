@@ -174,20 +174,11 @@ Module Main
     ''' lists to both passes.
     ''' </summary>
     Private Sub ParseItems(ByVal RawArguments As String, ByVal Type As Integer)
-        Dim InstallList() As String = {""}
-        InstallList = RawArguments.Split(";")
+        Dim InstallList() As String = RawArguments.Split(";")
 
         If InstallList.Length >= 2 Then
-            Dim ListA As String = ""
-            Dim ListB As String = ""
-            ListA = InstallList(0)
-            ListB = InstallList(1)
-
-            Dim ArrayListA() As String = {""}
-            Dim ArrayListB() As String = {""}
-
-            ArrayListA = ListA.Split(",")
-            ArrayListB = ListB.Split(",")
+            Dim ArrayListA() As String = InstallList(0).Split(",")
+            Dim ArrayListB() As String = InstallList(1).Split(",")
 
             If Type = 1 Then
                 InstallFilesAndFolders(ArrayListA, ArrayListB, Nothing, Nothing)
