@@ -145,14 +145,14 @@ Module Main
             'DONE WITH GETTING PROCESSOBJECT
 
             'wait untill process terminated
-            Dim StartTime2 As Date = Now()
+            Dim StartTime As Date = Now()
             ' Polls HasExited in a tight loop, with DoEvents keeping the message queue serviced,
             ' until the process ends or the timeout hits.
             While tmpProcess.HasExited = False
                 Application.DoEvents()
 
                 'if taking too long, cancel
-                If (Now() - StartTime2).TotalSeconds > 10 Then
+                If (Now() - StartTime).TotalSeconds > 10 Then
                     WaitUntillProcessKilled = False
                     Exit While
                 End If
